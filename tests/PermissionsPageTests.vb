@@ -19,6 +19,7 @@ Public Class PermissionsPageTests
         Browser.Open("viewpermissions.aspx?NavigatedFrom=HostsNavTree&HostID=1")
         Assert.Equal({"John Smith", "Domain Admins", "Helpdesk"}, Browser.Items("PermissionsListBox"))
         Assert.Equal({AllUsers}, Browser.Items("SearchResultsListBox"))
+        Assert.Matches("title=""Active Directory Security Group"">\s*Domain Admins", Browser.Html)
         Assert.Equal({"Internal", "Brisbane", "London"}, Browser.Items("Sites"))
         Assert.Contains("disabled", Browser.Tag("Sites"))
         Assert.Contains("class=""stLink2""", Browser.Tag("SaveButton"))
@@ -52,7 +53,7 @@ Public Class PermissionsPageTests
 
     <Fact>
     Public Sub SearchGroupsFindsInternalGroupsAndTellsADFromLocal()
-        OpenFolder(1)
+        OpenFolder(5)
         Search("SecurityGroup", "*")
         Assert.Equal({AllUsers, "Domain Admins", "Helpdesk", "Network Team"}, Browser.Items("SearchResultsListBox"))
         Assert.Matches("title=""Active Directory Security Group"">\s*Domain Admins", Browser.Html)
@@ -129,9 +130,10 @@ Public Class PermissionsPageTests
     <Fact>
     Public Sub SaveLeavesNestedFoldersAloneWhenTheFolderDoesNotPropagate()
         OpenFolder(4)
-        Browser.PostBack("PermissionsListBox=" & AllUsers, "RevokeButton=Revoke")
+        Search("User", "Paul")
+        Browser.PostBack("SearchResultsListBox=Paul White", "GrantButton=Grant")
         Browser.PostBack("__EVENTTARGET=SaveButton")
-        Assert.Empty(Browser.Query("SELECT * FROM HostFolderPermissions WHERE HostID = 4"))
+        Assert.Equal({"4|0|0", "4||pwhite"}, Browser.Query("SELECT * FROM HostFolderPermissions WHERE HostID = 4 ORDER BY 2 DESC"))
         Assert.Equal({"5||mjones"}, Browser.Query("SELECT * FROM HostFolderPermissions WHERE HostID = 5"))
     End Sub
 
