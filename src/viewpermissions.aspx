@@ -11,7 +11,7 @@
         <p>Site: <telerik:RadComboBox ID="Sites" runat="server" /></p>
         <p>
             <asp:TextBox ID="SearchTextBox" runat="server" />
-            <asp:ImageButton ID="SearchButton" runat="server" AlternateText="Search" />
+            <asp:ImageButton ID="SearchButton" runat="server" AlternateText="Search" ImageUrl="~/images/search-16.png" />
             <asp:RadioButtonList ID="SearchForRadioButton" runat="server" AutoPostBack="true" RepeatDirection="Horizontal" RepeatLayout="Flow">
                 <asp:ListItem Value="User" Selected="True">User Accounts</asp:ListItem>
                 <asp:ListItem Value="SecurityGroup">Security Groups</asp:ListItem>
