@@ -1,8 +1,8 @@
+' Stand-in for Telerik UI for ASP.NET AJAX's RadListBox: a multi-select list whose items stay in view state,
+' the items that the browser posts coming back selected.
 Imports System.Collections.ObjectModel
 Imports System.Collections.Specialized
 
-' Stand-in for Telerik UI for ASP.NET AJAX's RadListBox: a multi-select list whose items stay in view state,
-' the items that the browser posts coming back selected.
 Public Class RadListBox
     Inherits WebControl
     Implements IPostBackDataHandler
