@@ -311,7 +311,7 @@ Public Class hosts_viewpermissions
                 For Each drSecurityGroups In dtSecurityGroups.Rows
                     If drSecurityGroups("SiteID") = "0" Then
                         bolRecordsFound = True
-                        Dim myRadListBoxItem As New RadListBoxItem(drSecurityGroups("SecurityGroupName").ToString)
+                        Dim myRadListBoxItem As New RadListBoxItem(drSecurityGroups("SecurityGroupName").ToString, drSecurityGroups("SecurityGroupID").ToString)
                         If drSecurityGroups("ADSecurityGroup").ToString = "True" Then
                             myRadListBoxItem.ImageUrl = "~/images/securitygroups_12x12.png"
                             myRadListBoxItem.ToolTip = "Active Directory Security Group"
@@ -338,7 +338,7 @@ Public Class hosts_viewpermissions
     End Sub
 
     Protected Sub ViewDetailsButton_Click(ByVal sender As Object, ByVal e As System.Web.UI.ImageClickEventArgs) Handles ViewDetailsButton.Click
-        Session("SecurityGroupID") = SearchResultsListBox.SelectedItem.Attributes("SecurityGroupID")
+        If SearchResultsListBox.SelectedItem IsNot Nothing Then Session("SecurityGroupID") = SearchResultsListBox.SelectedItem.Attributes("SecurityGroupID")
     End Sub
 
     Protected Sub SearchForRadioButton_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles SearchForRadioButton.SelectedIndexChanged

@@ -83,9 +83,10 @@ Public Class PermissionsPageTests
     End Sub
 
     <Fact>
-    Public Sub ViewDetailsOfASelectedGroup()
+    Public Sub ViewDetailsOfASelectedGroupOrOfNone()
         OpenFolder(1)
         Search("SecurityGroup", "Help")
+        Browser.PostBack("ViewDetailsButton.x=1", "ViewDetailsButton.y=1")
         Browser.PostBack("SearchResultsListBox=Helpdesk", "ViewDetailsButton.x=1", "ViewDetailsButton.y=1")
         Assert.Equal({AllUsers, "Helpdesk"}, Browser.Items("SearchResultsListBox"))
     End Sub
