@@ -448,15 +448,15 @@ Public Class hosts_viewpermissions
         Response.Redirect("folder.aspx")
     End Sub
 
-    Protected Function ListBoxContains(ByVal myRadListBox As Telerik.Web.UI.RadListBox, ByVal intValue As String) As Boolean
-        Dim bolAllUsersHavePermissons As Boolean = False
+    Protected Function ListBoxContains(ByVal myRadListBox As Telerik.Web.UI.RadListBox, ByVal strValue As String) As Boolean
+        Dim bolFound As Boolean = False
         Dim n As Integer = 0
         For n = 0 To myRadListBox.Items.Count - 1
-            If myRadListBox.Items(n).Value = intValue Then
-                bolAllUsersHavePermissons = True
+            If myRadListBox.Items(n).Value = strValue Then
+                bolFound = True
             End If
         Next
-        Return bolAllUsersHavePermissons
+        Return bolFound
     End Function
 
 End Class
