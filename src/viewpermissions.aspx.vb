@@ -410,14 +410,14 @@ Public Class hosts_viewpermissions
         Dim iRemovePermissions As Integer
         For iRemovePermissions = Me.Hidden_PermissionsListBox.Items.Count - 1 To 0 Step -1
             Dim bolStillGranted As Boolean = ListBoxContains(Me.PermissionsListBox, Me.Hidden_PermissionsListBox.Items(iRemovePermissions).Value)
-            If bolStillGranted = False Then Passwordstate.Host.RemoveHostFolderPermissions(CStr(Session("FolderHostID")), Me.Hidden_PermissionsListBox.Items(iRemovePermissions).Attributes("SecurityGroupID").ToString, Me.Hidden_PermissionsListBox.Items(iRemovePermissions).Attributes("UserID").ToString)
+            If bolStillGranted = False Then Passwordstate.Host.RemoveHostFolderPermissions(CStr(Session("FolderHostID")), Me.Hidden_PermissionsListBox.Items(iRemovePermissions).Attributes("SecurityGroupID"), Me.Hidden_PermissionsListBox.Items(iRemovePermissions).Attributes("UserID"))
         Next
 
         ' See if we need to add any new Host Folder permissions 
         Dim iAddPermissions As Integer
         For iAddPermissions = Me.PermissionsListBox.Items.Count - 1 To 0 Step -1
             Dim bolAlreadyGranted As Boolean = ListBoxContains(Me.Hidden_PermissionsListBox, Me.PermissionsListBox.Items(iAddPermissions).Value)
-            If bolAlreadyGranted = False Then Passwordstate.Host.AddHostFolderPermissions(CStr(Session("FolderHostID")), Me.PermissionsListBox.Items(iAddPermissions).Attributes("SecurityGroupID").ToString, Me.PermissionsListBox.Items(iAddPermissions).Attributes("UserID").ToString)
+            If bolAlreadyGranted = False Then Passwordstate.Host.AddHostFolderPermissions(CStr(Session("FolderHostID")), Me.PermissionsListBox.Items(iAddPermissions).Attributes("SecurityGroupID"), Me.PermissionsListBox.Items(iAddPermissions).Attributes("UserID"))
         Next
 
 
@@ -431,14 +431,14 @@ Public Class hosts_viewpermissions
                 Dim iChildFolderRemovePermissions As Integer
                 For iChildFolderRemovePermissions = Me.Hidden_PermissionsListBox.Items.Count - 1 To 0 Step -1
                     Dim bolStillGranted As Boolean = ListBoxContains(Me.PermissionsListBox, Me.Hidden_PermissionsListBox.Items(iChildFolderRemovePermissions).Value)
-                    If bolStillGranted = False Then Passwordstate.Host.RemoveHostFolderPermissions(CStr(drHostNestedFolders("HostID")), Me.Hidden_PermissionsListBox.Items(iChildFolderRemovePermissions).Attributes("SecurityGroupID").ToString, Me.Hidden_PermissionsListBox.Items(iChildFolderRemovePermissions).Attributes("UserID").ToString)
+                    If bolStillGranted = False Then Passwordstate.Host.RemoveHostFolderPermissions(CStr(drHostNestedFolders("HostID")), Me.Hidden_PermissionsListBox.Items(iChildFolderRemovePermissions).Attributes("SecurityGroupID"), Me.Hidden_PermissionsListBox.Items(iChildFolderRemovePermissions).Attributes("UserID"))
                 Next
 
                 ' See if we need to add any new Host Folder permissions to it's child folders
                 Dim iChildFolderAddPermissions As Integer
                 For iChildFolderAddPermissions = Me.PermissionsListBox.Items.Count - 1 To 0 Step -1
                     Dim bolAlreadyGranted As Boolean = ListBoxContains(Me.Hidden_PermissionsListBox, Me.PermissionsListBox.Items(iChildFolderAddPermissions).Value)
-                    If bolAlreadyGranted = False Then Passwordstate.Host.AddHostFolderPermissions(CStr(drHostNestedFolders("HostID")), Me.PermissionsListBox.Items(iChildFolderAddPermissions).Attributes("SecurityGroupID").ToString, Me.PermissionsListBox.Items(iChildFolderAddPermissions).Attributes("UserID").ToString)
+                    If bolAlreadyGranted = False Then Passwordstate.Host.AddHostFolderPermissions(CStr(drHostNestedFolders("HostID")), Me.PermissionsListBox.Items(iChildFolderAddPermissions).Attributes("SecurityGroupID"), Me.PermissionsListBox.Items(iChildFolderAddPermissions).Attributes("UserID"))
                 Next
             Next
 
